@@ -66,10 +66,10 @@ Friend Class ReconciliationService
         Dim errors As New List(Of String)()
 
         ' Wait for all request to finish.
-        While _concurrentRequestSemaphore.CurrentCount > 0
+        For permit = 1 To MaxRequests
             ' Holding all six permits means no request is still in flight.
             _concurrentRequestSemaphore.Wait()
-        End While
+        Next
 
         Dim e As String = Nothing
         While (_asyncErrors.TryDequeue(e))
@@ -83,16 +83,19 @@ Friend Class ReconciliationService
     End Function
 
     Private Sub AsyncCallback(ByVal response As IRestResponse, ByVal asynHandle As RestRequestAsyncHandle)
-        ' The permit is released first, so it comes back whatever the response holds. A single
-        ' response can queue two messages: one for the transport error and one for the non-OK
-        ' status.
-        _concurrentRequestSemaphore.Release()
-        If Not String.IsNullOrEmpty(response.ErrorMessage) Then
-            _asyncErrors.Enqueue(String.Format("Cannot communicate with remote service {0}\n", response.ErrorException.Message))
-        End If
-        If response.StatusCode <> HttpStatusCode.OK Then
-            _asyncErrors.Enqueue(String.Format("Invalid response on Http request. Remote error : {0}\n", response.Content))
-        End If
+        ' The permit is released last, after the errors are queued, and whatever the response
+        ' holds. A single response can queue two messages: one for the transport error and one
+        ' for the non-OK status.
+        Try
+            If Not String.IsNullOrEmpty(response.ErrorMessage) Then
+                _asyncErrors.Enqueue(String.Format("Cannot communicate with remote service {0}\n", response.ErrorException.Message))
+            End If
+            If response.StatusCode <> HttpStatusCode.OK Then
+                _asyncErrors.Enqueue(String.Format("Invalid response on Http request. Remote error : {0}\n", response.Content))
+            End If
+        Finally
+            _concurrentRequestSemaphore.Release()
+        End Try
     End Sub
 
 
