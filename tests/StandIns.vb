@@ -26,4 +26,11 @@ Module StandIns
 		Dim name = "test" + Guid.NewGuid().ToString("N")
 		Return New SessionContext("Software\ReconciliationTests\" + name, ConfigurationManager.AppSettings("SqlAddress") & "," & Started.Value.Item1.Port, name)
 	End Function
+
+	Public Sub BackUpAndRestore(ByVal databaseAccess As ReDataBaseAccess)
+		Dim name = databaseAccess.ExecuteScalar("SELECT DB_NAME()")
+		Dim backup = IO.Path.GetTempFileName()
+		databaseAccess.ExecuteNonQuery("BACKUP DATABASE [" & name & "] TO DISK = N'" & backup & "'", 60)
+		databaseAccess.ExecuteNonQuery("RESTORE DATABASE [" & name & "] FROM DISK = N'" & backup & "'", 60)
+	End Sub
 End Module
