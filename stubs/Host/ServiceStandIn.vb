@@ -63,10 +63,10 @@ Public Class ServiceStandIn
 			Else
 				tenant = If(tenant, _accounts(user)(1))
 				Dim json = TryCast(SimpleJson.DeserializeObject(If(body = "", "{}", body)), JsonObject)
-				change = request.HttpMethod + " " + String.Join("/", route)
 				Select Case request.HttpMethod + " " + route(0)
 					Case "PUT account"
 						_accounts(json("UserName").ToString()) = {json("Password").ToString(), json("TenantId").ToString()}
+						change = "registered " & json("UserName").ToString()
 					Case "GET enrollment"
 						content = "{""CanEnroll"":""" + _enrollingSerialNumbers.Contains(request.QueryString("serialNumber")).ToString().ToLower() + """}"
 					Case "PUT databases"
@@ -86,7 +86,7 @@ Public Class ServiceStandIn
 					Case Else
 						context.Response.StatusCode = 404
 				End Select
-				If request.HttpMethod = "GET" Then change = ""
+				If change = "" AndAlso request.HttpMethod <> "GET" Then change = "tenant " & tenant & " holds " & Stored(tenant, "orders").Count & " orders"
 			End If
 		End SyncLock
 		Console.WriteLine("{0} {1} {2} {3}", request.HttpMethod, request.Url.PathAndQuery, context.Response.StatusCode, change)
