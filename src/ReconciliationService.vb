@@ -88,10 +88,10 @@ Friend Class ReconciliationService
         ' for the non-OK status.
         Try
             If Not String.IsNullOrEmpty(response.ErrorMessage) Then
-                _asyncErrors.Enqueue(String.Format("Cannot communicate with remote service {0}\n", response.ErrorException.Message))
+                _asyncErrors.Enqueue(String.Format("Cannot communicate with remote service {0}" & vbLf, response.ErrorException.Message))
             End If
             If response.StatusCode <> HttpStatusCode.OK Then
-                _asyncErrors.Enqueue(String.Format("Invalid response on Http request. Remote error : {0}\n", response.Content))
+                _asyncErrors.Enqueue(String.Format("Invalid response on Http request. Remote error : {0}" & vbLf, response.Content))
             End If
         Finally
             _concurrentRequestSemaphore.Release()
