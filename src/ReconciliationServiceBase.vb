@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports System.Net
 Imports RestSharp
 
@@ -88,7 +87,7 @@ Friend Class ReconciliationServiceBase
 
         ' Replaces the {id} segment in the path. Paths without that segment should be given no id.
         If Not String.IsNullOrEmpty(id) Then
-            jsonRequest.AddUrlSegment("id", id.ToString(CultureInfo.InvariantCulture))
+            jsonRequest.AddUrlSegment("id", id)
         End If
         ' Force overloaded verbs.
         jsonRequest.Method = requestMethod
