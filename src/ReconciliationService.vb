@@ -48,8 +48,7 @@ Friend Class ReconciliationService
         ' Blocks the caller while six requests are pending. AsyncCallback returns the permit.
         _concurrentRequestSemaphore.Wait()
         Dim preparedRequest As IRestRequest = CreateJsonRequest(path, body, id, requestMethod)
-        Dim asyncHandle As RestRequestAsyncHandle = Service.ExecuteAsync(preparedRequest, AddressOf AsyncCallback)
-        Return asyncHandle
+        Return Service.ExecuteAsync(preparedRequest, AddressOf AsyncCallback)
     End Function
 
     ''' <summary>
@@ -125,8 +124,6 @@ Friend Class ReconciliationService
 
     Public Function GetUserGroups() As IEnumerable(Of PluginGroupAccessInformation)
         Dim response As IRestResponse = HttpGet("plugingroups", Nothing)
-        Dim items = DirectCast(SimpleJson.DeserializeObject(response.Content, GetType(IEnumerable(Of PluginGroupAccessInformation))), IEnumerable(Of PluginGroupAccessInformation))
-
-        Return items
+        Return DirectCast(SimpleJson.DeserializeObject(response.Content, GetType(IEnumerable(Of PluginGroupAccessInformation))), IEnumerable(Of PluginGroupAccessInformation))
     End Function
 End Class

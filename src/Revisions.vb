@@ -117,7 +117,6 @@ Friend Class Revisions
     End Function
 
     Private Function DoesEventsVersionTableExist() As Integer
-        Dim result = _databaseAccess.ExecuteScalar("IF OBJECT_ID (N'Recon_GiftEventsVersion', N'U') IS NOT NULL SELECT 1 AS res ELSE SELECT 0 AS res;")
-        Return CInt(result)
+        Return CInt(_databaseAccess.ExecuteScalar("IF OBJECT_ID (N'Recon_GiftEventsVersion', N'U') IS NOT NULL SELECT 1 AS res ELSE SELECT 0 AS res;"))
     End Function
 End Class
