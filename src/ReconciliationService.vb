@@ -81,7 +81,7 @@ Friend Class ReconciliationService
         Return errors
     End Function
 
-    Private Sub AsyncCallback(ByVal response As IRestResponse, ByVal asynHandle As RestRequestAsyncHandle)
+    Private Sub AsyncCallback(ByVal response As IRestResponse, ByVal asyncHandle As RestRequestAsyncHandle)
         ' The permit is released last, after the errors are queued, and whatever the response
         ' holds. A single response can queue two messages: one for the transport error and one
         ' for the non-OK status.
