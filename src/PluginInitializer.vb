@@ -116,14 +116,14 @@ Public Class PluginInitializer
                 EventLog.CreateEventSource("Reconciliation Plugin", "Application")
             End If
 
-            Dim innerMostException = failure
+            Dim currentException = failure
             Dim builder = New StringBuilder
 
-            ' Walks the InnerException chain from outermost to innermost and writes one entry per
-            ' level.
-            While (Not innerMostException Is Nothing)
-                builder.AppendLine(innerMostException.ToString())
-                innerMostException = innerMostException.InnerException
+            ' Walks the InnerException chain from outermost to innermost, appending each level, and
+            ' writes the whole chain as one entry.
+            While (Not currentException Is Nothing)
+                builder.AppendLine(currentException.ToString())
+                currentException = currentException.InnerException
             End While
 
             EventLog.WriteEntry("Reconciliation Plugin", builder.ToString(), EventLogEntryType.Error)
